@@ -1,0 +1,39 @@
+Imports BaseControls
+
+Namespace FinanceCtrl
+
+    Public Class StockScreenerTreeView : Inherits DragableTreeView
+
+        Public Sub New()
+            MyBase.New()
+            Me.AllowAutoDrag = True
+        End Sub
+
+        ''' <summary>
+        ''' Replaces the dragged Type with a new instance so drop targets receive a
+        ''' StockCriteriaDefinition. Any other payload cancels the drag. The base handler runs in
+        ''' every case, cancelled or not.
+        ''' </summary>
+        Protected Overrides Sub OnDoingDragDrop(e As BaseControls.DragDropStartEventArgs)
+            If Not e.Data Is Nothing And TypeOf e.Data Is Type Then
+                Dim t As Type = e.Data
+                If t.IsClass Then
+                    Dim obj As Object = Activator.CreateInstance(t)
+                    If Not obj Is Nothing AndAlso TypeOf obj Is MaasOne.YahooManaged.Finance.Screener.StockCriterias.StockCriteriaDefinition Then
+                        Dim _obj As MaasOne.YahooManaged.Finance.Screener.StockCriterias.StockCriteriaDefinition = obj
+                        e.Data = _obj
+                    Else
+                        e.Cancel = True
+                    End If
+                Else
+                    e.Cancel = True
+                End If
+            Else
+                e.Cancel = True
+            End If
+            MyBase.OnDoingDragDrop(e)
+        End Sub
+
+    End Class
+
+End Namespace
