@@ -13,6 +13,9 @@ Public Class ImageButton
     Public Shared ReadOnly TextProperty As DependencyProperty =
         DependencyProperty.Register("Text", GetType(String), GetType(ImageButton))
 
+    Public Shared ReadOnly SubImageProperty As DependencyProperty =
+        DependencyProperty.Register("SubImage", GetType(ImageSource), GetType(ImageButton))
+
     Public Sub New()
         Me.InitializeComponent()
 
@@ -24,6 +27,15 @@ Public Class ImageButton
         End Get
         Set(ByVal value As ImageSource)
             SetValue(ImageProperty, value)
+        End Set
+    End Property
+
+    Public Property SubImage() As ImageSource
+        Get
+            Return CType(GetValue(SubImageProperty), ImageSource)
+        End Get
+        Set(ByVal value As ImageSource)
+            SetValue(SubImageProperty, value)
         End Set
     End Property
 
