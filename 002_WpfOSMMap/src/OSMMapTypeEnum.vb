@@ -6,4 +6,5 @@ Public Enum OSMMapTypeEnum
   Mapnik = 1
   GermanStyle = 2
   CycleMap = 3
+  GoogleMaps = 4
 End Enum

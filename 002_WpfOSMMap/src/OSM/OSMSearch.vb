@@ -96,10 +96,11 @@ Public Class OSMSearch
     Dim tmp As New OSMRect
     If value IsNot Nothing Then
       With tmp
-        .Left = GetDoubleValue(value.Split(New Char() {","c})(0))
-        .Bottom = GetDoubleValue(value.Split(New Char() {","c})(1))
-        .Right = GetDoubleValue(value.Split(New Char() {","c})(2))
-        .Top = GetDoubleValue(value.Split(New Char() {","c})(3))
+        ' The service writes the box as south, north, west, east.
+        .Bottom = GetDoubleValue(value.Split(New Char() {","c})(0))
+        .Top = GetDoubleValue(value.Split(New Char() {","c})(1))
+        .Left = GetDoubleValue(value.Split(New Char() {","c})(2))
+        .Right = GetDoubleValue(value.Split(New Char() {","c})(3))
       End With
     End If
     Return tmp
