@@ -213,7 +213,7 @@ Namespace FinanceCtrl
                                                )
                 Next
 
-                For Each val In resp.Result
+                For Each val As MaasOne.YahooManaged.Finance.Screener.API.StockScreenerData In resp.Result
                     Dim dr = newResultTable.NewRow
                     For Each col As DataColumn In newResultTable.Columns
                         ' Values are matched to columns by their enum name, which is the name each
@@ -287,9 +287,9 @@ Namespace FinanceCtrl
         Private Sub cmbGrouping_SelectionChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs)
             Dim cmb = DirectCast(sender, ComboBox)
             lstSearchResults.GroupDescriptions.Clear()
-            ' Any selection that is not a PropertyDescription removes grouping entirely.
-            If TypeOf cmb.SelectedItem Is PropertyDescription Then
-                Dim PropDes = DirectCast(cmb.SelectedItem, PropertyDescription)
+            ' Any selection that is not a PropertyDescriptor removes grouping entirely.
+            If TypeOf cmb.SelectedItem Is PropertyDescriptor Then
+                Dim PropDes = DirectCast(cmb.SelectedItem, PropertyDescriptor)
                 lstSearchResults.GroupDescriptions.Add(New PropertyGroupDescription(PropDes.Name))
             End If
             lstSearchResults.RefreshView()

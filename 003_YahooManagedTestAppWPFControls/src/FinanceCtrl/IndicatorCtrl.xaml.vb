@@ -84,7 +84,7 @@ Partial Public Class IndicatorCtrl
     Private Sub HistQuotesDownload_Completed(sender As Base.Download, e As API.HistQuotesDownloadCompletedEventArgs) Handles mDownloader.AsyncDownloadCompleted
         ' Only a successful, non-empty response replaces the quotes. A failed download leaves the
         ' current chart unchanged.
-        If e.Response.Connection.State = Base.ConnectionState.Successful AndAlso _
+        If e.Response.Connection.State = Base.ConnectionState.Success AndAlso _
             e.Response.Result.Length > 0 Then
             Me.mHistQuotes = e.Response.Result(0)
 
@@ -302,7 +302,7 @@ Partial Public Class IndicatorCtrl
         For i As Integer = 0 To countSeries - 1
             serie = New LineSeries
             ds = New DataSeries(Of DateTime, Double)
-            For Each val In allValues(i)
+            For Each val As KeyValuePair(Of DateTime, Double) In allValues(i)
                 If val.Value > max Then max = val.Value
                 If val.Value < min Then min = val.Value
 

@@ -106,6 +106,16 @@ Namespace FinanceCtrl
                 If e.Response.Connection.StartTime > mLastStartDate Then
                     mLastStartDate = e.Response.Connection.StartTime
                     Me.tbcResults.ItemsSource = e.Response.Result
+                    ' A download made with no date checked labels the date boxes with the first
+                    ' expiration dates it holds.
+                    If Not mExpirationDateChecks.Any(Function(c) c.IsChecked.GetValueOrDefault()) Then
+                        Dim expDates = (From chain In e.Response.Result Select chain.ExpirationDate).Distinct.OrderBy(Function(d) d).Take(6).ToArray
+                        For i As Integer = 0 To mExpirationDateChecks.Length - 1
+                            mExpirationDateChecks(i).Tag = If(i < expDates.Length, CType(expDates(i), Object), Nothing)
+                            mExpirationDateChecks(i).Content = If(i < expDates.Length, expDates(i).ToString("d"), "")
+                            mExpirationDateChecks(i).IsEnabled = i < expDates.Length
+                        Next
+                    End If
                     If Me.tbcResults.Items.Count > 0 Then
                         Me.tbcResults.SelectedIndex = 0
                     End If

@@ -181,7 +181,7 @@ Implements IWatchlistedControl
             'Error -> Print results to console
             Dim msg As String = e.Response.Connection.State.ToString
             ' The exception message is appended only for the Error state.
-            If e.Response.Connection.State = MaasOne.Base.ConnectionState.Error AndAlso e.Response.Connection.Exception IsNot Nothing Then
+            If e.Response.Connection.State = MaasOne.Base.ConnectionState.ErrorOccured AndAlso e.Response.Connection.Exception IsNot Nothing Then
                 msg &= vbNewLine & e.Response.Connection.Exception.Message
             End If
             MessageBox.Show(msg, "Error")

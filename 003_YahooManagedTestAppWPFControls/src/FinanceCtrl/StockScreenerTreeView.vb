@@ -4,6 +4,18 @@ Namespace FinanceCtrl
 
     Public Class StockScreenerTreeView : Inherits DragableTreeView
 
+        Public Shared ReadOnly SubItemTemplateProperty As System.Windows.DependencyProperty =
+            System.Windows.DependencyProperty.Register("SubItemTemplate", GetType(System.Windows.DataTemplate), GetType(StockScreenerTreeView))
+
+        Public Property SubItemTemplate As System.Windows.DataTemplate
+            Get
+                Return GetValue(SubItemTemplateProperty)
+            End Get
+            Set(value As System.Windows.DataTemplate)
+                SetValue(SubItemTemplateProperty, value)
+            End Set
+        End Property
+
         Public Sub New()
             MyBase.New()
             Me.AllowAutoDrag = True

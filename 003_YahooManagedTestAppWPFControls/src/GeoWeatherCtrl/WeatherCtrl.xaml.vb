@@ -30,10 +30,13 @@ Namespace GeoWeatherCtrl
         If lWeatherFeed.Atmosphere IsNot Nothing And lWeatherFeed.Items.Count > 0 Then
           Dim lItem As Weather.WeatherFeedItem = lWeatherFeed.Items(0)
           If lItem.ActualCondition.ImageDayUri IsNot Nothing AndAlso (lItem.ActualCondition.ForecastDate > lWeatherFeed.Astronomy.Sunrise And lItem.ActualCondition.ForecastDate < lWeatherFeed.Astronomy.Sunset) Then
+            imgWeather.Source = New System.Windows.Media.Imaging.BitmapImage(lItem.ActualCondition.ImageDayUri)
+          Else
+            imgWeather.Source = Nothing
           End If
         End If
     End If
-
+    Me.Visibility = lVisibility
   End Sub
 
 #End Region

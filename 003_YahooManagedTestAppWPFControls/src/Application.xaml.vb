@@ -1,0 +1,6 @@
+''' <summary>
+''' The program's start: opens Window1.
+''' </summary>
+Class Application
+
+End Class
