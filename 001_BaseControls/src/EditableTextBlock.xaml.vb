@@ -5,6 +5,7 @@ Imports System.Windows.Input
 Imports System.Windows.Media
 
 Class EditableTextBlock
+    Implements INotifyPropertyChanged
 
 #Region "Construct / Dispose / Properties"
     Public Sub New()
@@ -91,6 +92,16 @@ Class EditableTextBlock
 #End Region
 
 #Region "Events"
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+    ''' <summary>
+    ''' The display template binds FormattedText, which follows Text and TextFormat.
+    ''' </summary>
+    Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
+        MyBase.OnPropertyChanged(e)
+        If e.Property Is TextProperty OrElse e.Property Is TextFormatProperty Then RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("FormattedText"))
+    End Sub
     Public Event TextChanged()
 
     ''' <summary>

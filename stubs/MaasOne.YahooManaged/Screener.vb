@@ -122,9 +122,11 @@ Namespace YahooManaged.Finance.Screener.API
             mSecurity = security
             mQuotes = New QuotesData(security, SampleData.DailyQuotes(security("ID")))
         End Sub
+        ''' <summary>The value of a property, or Nothing where the data has none.</summary>
         Public ReadOnly Property Values(prp As QuoteProperty) As Object
             Get
-                Return mQuotes.Values(prp)
+                Dim v = mQuotes.Values(prp)
+                Return If(v.Equals(""), Nothing, v)
             End Get
         End Property
         Public ReadOnly Property AdditionalValues(prp As StockScreenerProperty) As Double?
