@@ -61,8 +61,10 @@ Namespace YahooManaged.Finance.API
         Public Sub DownloadAsync(ids As IEnumerable(Of IID), properties As QuoteProperty(), userArgs As Object)
             Dim wanted = ids.Select(Function(i) i.ID).ToList
             RunAsync(Of QuotesData(), Response(Of QuotesData()))(
-                Function(post) (From s In SampleData.Securities() Where wanted.Contains(s("ID"))
-                                Select New QuotesData(s, SampleData.DailyQuotes(s("ID")))).ToArray,
+                Function(post)
+                    Dim quotes = SampleData.DailyQuotes()
+                    Return (From s In SampleData.Securities() Where wanted.Contains(s("ID")) Select New QuotesData(s, quotes(s("ID")).ToList)).ToArray
+                End Function,
                 Sub(r) RaiseEvent AsyncDownloadCompleted(Me, New QuotesDownloadCompletedEventArgs With {.Response = r, .Properties = properties, .UserArgs = userArgs}))
         End Sub
     End Class

@@ -41,12 +41,17 @@ Friend Module SampleData
         Return ReadTable("securities.csv")
     End Function
 
+    ''' <summary>The daily quotes of every ID, each newest first, read in one pass.</summary>
+    Friend Function DailyQuotes() As ILookup(Of String, YahooManaged.Finance.HistQuotesData)
+        Return (From r In ReadTable("quotes.csv")
+                Select ID = r("ID"), Quote = New YahooManaged.Finance.HistQuotesData With {.TradingDate = Day(r("Date")), .Open = Num(r("Open")), .High = Num(r("High")),
+                                                        .Low = Num(r("Low")), .Close = Num(r("Close")), .Volume = CLng(r("Volume"))}).
+                OrderByDescending(Function(x) x.Quote.TradingDate).ToLookup(Function(x) x.ID, Function(x) x.Quote)
+    End Function
+
     ''' <summary>The daily quotes of one ID, newest first.</summary>
     Friend Function DailyQuotes(id As String) As List(Of YahooManaged.Finance.HistQuotesData)
-        Return (From r In ReadTable("quotes.csv") Where r("ID") = id
-                Select New YahooManaged.Finance.HistQuotesData With {.TradingDate = Day(r("Date")), .Open = Num(r("Open")), .High = Num(r("High")),
-                                                        .Low = Num(r("Low")), .Close = Num(r("Close")), .Volume = CLng(r("Volume"))}).
-                OrderByDescending(Function(q) q.TradingDate).ToList
+        Return DailyQuotes()(id).ToList
     End Function
 
 End Module

@@ -118,9 +118,9 @@ Namespace YahooManaged.Finance.Screener.API
     Public Class StockScreenerData
         Private ReadOnly mQuotes As QuotesData
         Private ReadOnly mSecurity As Dictionary(Of String, String)
-        Friend Sub New(security As Dictionary(Of String, String))
+        Friend Sub New(security As Dictionary(Of String, String), quotes As List(Of HistQuotesData))
             mSecurity = security
-            mQuotes = New QuotesData(security, SampleData.DailyQuotes(security("ID")))
+            mQuotes = New QuotesData(security, quotes)
         End Sub
         ''' <summary>The value of a property, or Nothing where the data has none.</summary>
         Public ReadOnly Property Values(prp As QuoteProperty) As Object
@@ -153,7 +153,10 @@ Namespace YahooManaged.Finance.Screener.API
         Public Sub DownloadAsync(criterias As IEnumerable(Of StockCriteriaDefinition), userArgs As Object)
             Dim crit = criterias.ToArray
             RunAsync(Of StockScreenerData(), StockScreenerResponse)(
-                Function(post) (From s In SampleData.Securities() Where crit.All(Function(c) c.Matches(s)) Select New StockScreenerData(s)).ToArray,
+                Function(post)
+                    Dim quotes = SampleData.DailyQuotes()
+                    Return (From s In SampleData.Securities() Where crit.All(Function(c) c.Matches(s)) Select New StockScreenerData(s, quotes(s("ID")).ToList)).ToArray
+                End Function,
                 Sub(r) RaiseEvent AsyncDownloadCompleted(Me, New StockScreenerDownloadCompletedEventArgs With {.Response = r, .Criterias = crit, .UserArgs = userArgs}))
         End Sub
     End Class

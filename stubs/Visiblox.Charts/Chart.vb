@@ -59,7 +59,6 @@ Public Class Chart
 
     Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
         MyBase.OnMouseMove(e)
-        AttachBehaviours()
         For Each t In Enabled(Of TrackballBehaviour)()
             t.MouseMove(e.GetPosition(Me))
         Next
@@ -67,7 +66,6 @@ Public Class Chart
 
     Protected Overrides Sub OnMouseLeftButtonDown(e As MouseButtonEventArgs)
         MyBase.OnMouseLeftButtonDown(e)
-        AttachBehaviours()
         For Each z In Enabled(Of ZoomBehaviour)()
             z.BeginDrag(e.GetPosition(Me).X / ActualWidth)
         Next
