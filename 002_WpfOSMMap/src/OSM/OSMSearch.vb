@@ -89,7 +89,7 @@ Public Class OSMSearch
   End Sub
 
   ''' <summary>
-  ''' Fields are read in the order left, bottom, right, top. A missing attribute yields a default
+  ''' Fields are read in the service's order bottom, top, left, right. A missing attribute yields a default
   ''' OSMRect.
   ''' </summary>
   Private Function AddBoundingBox(ByVal value As String) As OSMRect
