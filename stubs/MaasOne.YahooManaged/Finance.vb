@@ -35,8 +35,6 @@ Namespace YahooManaged.Finance
 
     Public Enum HistQuotesInterval
         Daily
-        Weekly
-        Monthly
     End Enum
 
     Public Enum MovingAverageInterval

@@ -77,17 +77,12 @@ Namespace YahooManaged.Finance.API
         Inherits Download
         Public Event AsyncDownloadCompleted(sender As Download, e As HistQuotesDownloadCompletedEventArgs)
 
-        ''' <summary>The days from fromDate to toDate, newest first; weeks and months are folded into one record each.</summary>
+        ''' <summary>The days from fromDate to toDate, newest first; the data holds daily quotes only.</summary>
         Public Sub DownloadAsync(id As IID, fromDate As Date, toDate As Date, interval As HistQuotesInterval, userArgs As Object)
             RunAsync(Of HistQuotesDataChain(), Response(Of HistQuotesDataChain()))(
                 Function(post)
                     Dim days = SampleData.DailyQuotes(id.ID).Where(Function(q) q.TradingDate >= fromDate.Date And q.TradingDate <= toDate).ToList
                     If days.Count = 0 Then Return New HistQuotesDataChain() {}
-                    If interval <> HistQuotesInterval.Daily Then
-                        days = (From q In days Group By key = If(interval = HistQuotesInterval.Weekly, q.TradingDate.AddDays(-CInt(q.TradingDate.DayOfWeek)), New Date(q.TradingDate.Year, q.TradingDate.Month, 1)) Into g = Group
-                                Select New HistQuotesData With {.TradingDate = g.Last.TradingDate, .Open = g.Last.Open, .Close = g.First.Close,
-                                                                .High = g.Max(Function(q) q.High), .Low = g.Min(Function(q) q.Low), .Volume = g.Sum(Function(q) q.Volume)}).ToList
-                    End If
                     Return {New HistQuotesDataChain(id.ID, days)}
                 End Function,
                 Sub(r) RaiseEvent AsyncDownloadCompleted(Me, New HistQuotesDownloadCompletedEventArgs With {.Response = r, .UserArgs = userArgs}))
@@ -150,7 +145,10 @@ Namespace YahooManaged.Finance.API
             Dim days = {5, 91, 182, 365, Integer.MaxValue}(o.Span)
             RunAsync(Of Stream, Response(Of Stream))(
                 Function(post)
-                    Dim closes = SampleData.DailyQuotes(id.ID).Take(days).Reverse.Select(Function(q) q.Close).ToList
+                    Dim quotes = SampleData.DailyQuotes(id.ID)
+                    ' The span counts calendar days back from the latest quote.
+                    Dim latest = quotes.Select(Function(q) q.TradingDate).FirstOrDefault
+                    Dim closes = quotes.TakeWhile(Function(q) (latest - q.TradingDate).TotalDays < days).Reverse.Select(Function(q) q.Close).ToList
                     Dim png As New MemoryStream
                     Using bmp As New Bitmap(width, height), g = Graphics.FromImage(bmp)
                         g.Clear(Color.White)
@@ -287,10 +285,11 @@ Namespace YahooManaged.Finance.NonAPI
                     Dim key As Func(Of IDSearchData, String) = Function(d) Choose(o.RankedBy + 1, d.Name, d.ID, d.Type.ToString, d.Exchange, d.Exchange)
                     found = If(o.RankDirection = ListSortDirection.Ascending, found.OrderBy(key), found.OrderByDescending(key)).ToList
                     Dim page = found.Skip(o.Start).Take(o.Count).ToArray
-                    For i As Integer = 0 To page.Length - 1 Step 5
+                    ' A search with no hits still reports its one empty batch.
+                    For i As Integer = 0 To Math.Max(page.Length - 1, 0) Step 5
                         Dim args As New IDSearchDownloadChangedEventArgs With {.NewResults = page.Skip(i).Take(5).ToArray, .ReceivedResultsCount = Math.Min(i + 5, page.Length),
                             .MaximumResultsCount = page.Length, .MaximumresultsAvailable = found.Count, .Options = o}
-                        args.Percentage = args.ReceivedResultsCount / page.Length
+                        args.Percentage = If(page.Length = 0, 1, args.ReceivedResultsCount / page.Length)
                         post(Sub() RaiseEvent AsyncDownloadChanged(Me, args))
                     Next
                     Return page

@@ -29,7 +29,11 @@ Namespace YahooManaged.RSS
         Inherits Download
         Public Event AsyncDownloadCompleted(sender As Download, e As FeedDownloadCompletedEventArgs)
 
-        ''' <summary>One feed per address; an address that can't be read or parsed fails the download.</summary>
+        ''' <summary>
+        ''' One feed per address. A sample file that the data lacks gives an empty feed titled with
+        ''' its ID (news_ID_COUNTRY.xml or blog_ID.xml); any other address that can't be read or
+        ''' parsed fails the download.
+        ''' </summary>
         Public Sub DownloadAsync(addresses As IEnumerable(Of Uri), userArgs As Object)
             Dim list = addresses.ToList
             RunAsync(Of Feed(), Response(Of Feed()))(
@@ -38,6 +42,9 @@ Namespace YahooManaged.RSS
         End Sub
 
         Private Shared Function Read(address As Uri) As Feed
+            If address.IsFile AndAlso Not IO.File.Exists(address.LocalPath) Then
+                Return New Feed With {.Title = IO.Path.GetFileNameWithoutExtension(address.LocalPath).Split("_"c)(1), .Link = address}
+            End If
             Dim channel = XDocument.Load(address.AbsoluteUri).<rss>.<channel>.Single
             Dim feed As New Feed With {.Title = channel.<title>.Value, .Link = New Uri(channel.<link>.Value)}
             For Each item In channel.<item>

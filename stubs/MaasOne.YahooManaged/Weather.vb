@@ -7,9 +7,6 @@ Imports MaasOne.Base
 Namespace YahooManaged.Weather
 
     Public Class Atmosphere
-        Public Property HumidityInPercent As Double
-        Public Property PressureInHPa As Double
-        Public Property VisibilityInKM As Double
     End Class
 
     Public Class Astronomy
@@ -68,7 +65,7 @@ Namespace YahooManaged.Weather.API
             Dim celsius = SampleData.Num(row("TemperatureC"))
             Dim feed As New WeatherFeed With {
                 .Title = "Weather for " & If(place IsNot Nothing, place.Name, row("WOEID")),
-                .Atmosphere = New Atmosphere With {.HumidityInPercent = SampleData.Num(row("Humidity")), .PressureInHPa = SampleData.Num(row("Pressure")), .VisibilityInKM = SampleData.Num(row("Visibility"))},
+                .Atmosphere = New Atmosphere,
                 .Astronomy = New Astronomy With {.Sunrise = SampleData.Day(row("Sunrise")), .Sunset = SampleData.Day(row("Sunset"))}}
             feed.Items.Add(New WeatherFeedItem With {.ActualCondition = New WeatherCondition With {
                 .Description = row("Condition"), .Temperature = If(inCelsius, celsius, celsius * 9 / 5 + 32), .TemperatureUnit = If(inCelsius, "C", "F"),
