@@ -56,6 +56,16 @@ Public Class PropertyComparerTests
     End Sub
 
     <Fact>
+    Public Sub ClearingTheDescriptionsTellsTheListeners()
+        Dim cmp As New PropertyComparer()
+        cmp.SortDescriptions.Add(New PropertySortDescription("Name", GetType(Outer)))
+        Dim names As New List(Of String)
+        AddHandler cmp.PropertyChanged, Sub(sender, e) names.Add(e.PropertyName)
+        cmp.SortDescriptions.Clear()
+        Assert.Equal({"SortDescriptions"}, names)
+    End Sub
+
+    <Fact>
     Public Sub UnknownPropertyIsRejected()
         Assert.Throws(Of ArgumentException)(Function() New PropertySortDescription("A.C", GetType(Outer)))
         Assert.Throws(Of ArgumentException)(Function() New PropertySortDescription("", GetType(Outer)))

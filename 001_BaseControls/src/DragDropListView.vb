@@ -94,11 +94,13 @@ Public Class DragDropListView
                     mDownTransform = New TransformPair(lvi.DataContext, New TranslateTransform(0, lvi.ActualHeight))
                     mUpTransform = New TransformPair(lvi.DataContext, New TranslateTransform(0, -lvi.ActualHeight))
                     ' Hit testing is turned off on the dragged row and its children so the row
-                    ' underneath the pointer can be hit. NormalizeItems turns it back on.
+                    ' underneath the pointer can be hit. NormalizeItems turns it back on once the
+                    ' drag has ended, however it ended.
                     SetChildHitTestVisibility(lvi, False)
                     ' The row's DataContext is the drag data that GetDragData reads back on the
                     ' drop side.
                     OnDoingDragDrop(New DragDropStartEventArgs(lvi) With {.Data = lvi.DataContext, .Effects = DragDropEffects.All})
+                    NormalizeItems()
                 End If
             End If
         End If
@@ -280,6 +282,7 @@ Public Class DragDropListView
                                 ' down, opening a slot above the hit row. A hit on row 2 of 5
                                 ' shifts rows 2, 3 and 4.
                                 Dim lvi As ListViewItem = CType(FindByDataContext(Items(t), Me), ListViewItem)
+                                If lvi Is Nothing Then Continue For
                                 If t >= hitIndex Then
                                     If EmptyTransform(lvi.RenderTransform) Then
                                         lvi.RenderTransform = mDownTransform.Transform
@@ -295,6 +298,7 @@ Public Class DragDropListView
                                 Dim lvi As ListViewItem = CType(FindByDataContext(Items(t), Me), ListViewItem)
                                 ' The hit row is already down, so it returns to place and the slot
                                 ' opens below it instead.
+                                If lvi Is Nothing Then Continue For
                                 If t > hitIndex Then
                                     If EmptyTransform(lvi.RenderTransform) Then
                                         lvi.RenderTransform = mDownTransform.Transform
@@ -358,12 +362,13 @@ Public Class DragDropListView
                             ' slot. Moving down, the first unshifted row after the original sits
                             ' just below the slot, and removing the item first lowers indexes by
                             ' one, hence t - 1. Original 1 with rows 2 and 3 shifted up and row 4
-                            ' not gives index 3.
-                            If t < mOriginalIndex And Not EmptyTransform(tr.RenderTransform) Then
+                            ' not gives index 3. A row that is not realized was never shifted.
+                            Dim trTransform As Transform = If(tr IsNot Nothing, tr.RenderTransform, Nothing)
+                            If t < mOriginalIndex And Not EmptyTransform(trTransform) Then
                                 MoveItem(mMySource, draggedItem, t)
                                 done = True
                                 Exit For
-                            ElseIf t > mOriginalIndex And EmptyTransform(tr.RenderTransform) Then
+                            ElseIf t > mOriginalIndex And EmptyTransform(trTransform) Then
                                 MoveItem(mMySource, draggedItem, t - 1)
                                 done = True
                                 Exit For
@@ -381,7 +386,7 @@ Public Class DragDropListView
                         ' slot; it is appended when no row is shifted.
                         For t As Integer = 0 To Items.Count - 1
                             Dim lvi As ListViewItem = CType(FindByDataContext(Items(t), Me), ListViewItem)
-                            If Not EmptyTransform(lvi.RenderTransform) Then
+                            If lvi IsNot Nothing AndAlso Not EmptyTransform(lvi.RenderTransform) Then
                                 'We have to add it in the position of the first translated item
                                 mMySource.Insert(t, draggedItem)
                                 inserted = True
@@ -440,7 +445,7 @@ Public Class DragDropListView
     End Function
 
     ''' <summary>
-    ''' Returns 0 when the item is foreign and the list is empty.
+    ''' Returns 0 when the item is foreign and the list is empty or has no realized row.
     ''' </summary>
     Private Function GetItemHeight(ByVal draggedItem As Object) As Double
         Dim h As Double = 0
@@ -448,11 +453,13 @@ Public Class DragDropListView
             Dim hi As ListViewItem = CType(FindByDataContext(draggedItem, Me), ListViewItem)
             h = hi.ActualHeight
         ElseIf Items.Count > 0 Then
-            h = CType(FindByDataContext(Items(0), Me), ListViewItem).ActualHeight
+            ' Only realized rows are measured; rows scrolled out of a virtualized list have none.
+            h = Double.MaxValue
             For Each li As Object In Items
                 Dim lvi As ListViewItem = CType(FindByDataContext(li, Me), ListViewItem)
-                h = Math.Min(lvi.ActualHeight, h)
+                If lvi IsNot Nothing Then h = Math.Min(lvi.ActualHeight, h)
             Next
+            If h = Double.MaxValue Then h = 0
         End If
         Return h
     End Function

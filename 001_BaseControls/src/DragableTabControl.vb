@@ -41,7 +41,8 @@ Public Class DragableTabControl
 #Region "Drag and Drop"
     ''' <summary>
     ''' The move and up handlers are attached only when the press lands on a TabItem. They stay
-    ''' attached until button up detaches them.
+    ''' attached until button up or the next press detaches them, and a drag starts only while
+    ''' the button is held.
     ''' </summary>
     Protected Overrides Sub OnPreviewMouseLeftButtonDown(e As System.Windows.Input.MouseButtonEventArgs)
         MyBase.OnPreviewMouseLeftButtonDown(e)
@@ -49,6 +50,10 @@ Public Class DragableTabControl
         If Me.mIsDragDropEnabled Then
             Dim originalTabItem As TabItem = TryCast(e.Source, TabItem)
             If originalTabItem IsNot Nothing AndAlso e.LeftButton = MouseButtonState.Pressed Then
+                ' Handlers left by a press released outside the control are dropped first, so
+                ' each is attached once.
+                RemoveHandler MyBase.MouseMove, AddressOf MyBase_MouseMove
+                RemoveHandler MyBase.MouseLeftButtonUp, AddressOf MyBase_PreviewMouseLeftButtonUp
                 AddHandler MyBase.MouseMove, AddressOf MyBase_MouseMove
                 AddHandler MyBase.MouseLeftButtonUp, AddressOf MyBase_PreviewMouseLeftButtonUp
 
@@ -82,7 +87,7 @@ Public Class DragableTabControl
                     diffMinimum = SystemParameters.MinimumVerticalDragDistance
                 End If
 
-                If Math.Abs(diffCurrent - diffStart) > diffMinimum Then
+                If Math.Abs(diffCurrent - diffStart) > diffMinimum AndAlso e.LeftButton = MouseButtonState.Pressed Then
                     Cursor = Cursors.Hand
 
                     ' Each tab gets a fresh zero TranslateTransform so the later steps can

@@ -21,7 +21,7 @@ Class EditableTextBlock
         GetType(EditableTextBlock), New PropertyMetadata(""))
     Public Property Text As String
         Get
-            Return GetValue(TextProperty).ToString
+            Return CStr(GetValue(TextProperty))
         End Get
         Set(ByVal value As String)
             SetValue(TextProperty, value)

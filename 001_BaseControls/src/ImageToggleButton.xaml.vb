@@ -53,8 +53,8 @@ Public Class ImageToggleButton
 
     Sub SetImage()
         ' IIf evaluates both images and returns Object. Only a True IsChecked selects
-        ' ImageChecked.
-        ActualImage = IIf(IsChecked, ImageChecked, ImageUnchecked)
+        ' ImageChecked; False and indeterminate select ImageUnchecked.
+        ActualImage = IIf(IsChecked.GetValueOrDefault, ImageChecked, ImageUnchecked)
     End Sub
 
     ''' <summary>

@@ -57,11 +57,11 @@ Public Class ListGridView
         End Get
         Set(value As IFilterBase)
             ' Nothing is ignored, so a filter cannot be cleared through this property. With no
-            ' stock view the filter is only stored, and it is applied when the next
-            ' ItemsSource gets a view.
+            ' stock view, or one that cannot filter such as a BindingListCollectionView, the
+            ' filter is only stored, and it is applied when the next ItemsSource gets a view.
             If Not value Is Nothing Then
                 mFilter = value
-                If Not mStockView Is Nothing Then
+                If Not mStockView Is Nothing AndAlso mStockView.CanFilter Then
                     mStockView.Filter = AddressOf Me.Filter.Filter
                 End If
             End If
@@ -519,8 +519,9 @@ Public Class ListGridView
             '' obtain the type of the elements from IEnumerable<_T> if exists
             Dim itemType As Type = Nothing
             ' The item type comes from the first IEnumerable(Of T) the source implements, and
-            ' PropertySortDescription is built against it.
-            Dim type As Type = ItemsSource.[GetType]()
+            ' PropertySortDescription is built against it. Items without ItemsSource fall back
+            ' to the first item's type.
+            Dim type As Type = If(ItemsSource, Items).[GetType]()
             Dim interfaces As Type() = type.GetInterfaces()
             For Each intf As Type In interfaces
                 If intf.IsGenericType AndAlso intf.GetGenericTypeDefinition() Is GetType(IEnumerable(Of )) Then
@@ -670,7 +671,7 @@ Public Class ListGridView
             End If
         Next
         '' if no type detected, then:
-        If itemType Is Nothing And ienumOf.GetType Is GetType(IEnumerable) AndAlso Me.Items.Count > 0 Then
+        If itemType Is Nothing And TypeOf ienumOf Is IEnumerable AndAlso Me.Items.Count > 0 Then
             ''   if first item is not null, then try get the type from it
             itemType = DirectCast(ienumOf, IEnumerable).Cast(Of Object).ElementAtOrDefault(0).[GetType]()
         End If

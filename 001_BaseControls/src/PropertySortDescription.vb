@@ -71,8 +71,9 @@ Public Class PropertyComparer
 
     Private Sub mSortDescriptions_Changed(sender As Object, e As ListChangedEventArgs) Handles mSortDescriptions.ListChanged
         ' BindingList reports ItemChanged when a contained description raises PropertyChanged, so
-        ' a Direction change also counts as a sort change.
+        ' a Direction change also counts as a sort change. Clear reports Reset.
         If e.ListChangedType = ListChangedType.ItemAdded OrElse _
+           e.ListChangedType = ListChangedType.Reset OrElse _
            e.ListChangedType = ListChangedType.ItemDeleted OrElse _
            e.ListChangedType = ListChangedType.ItemMoved OrElse _
            e.ListChangedType = ListChangedType.ItemChanged Then

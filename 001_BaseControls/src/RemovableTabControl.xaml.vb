@@ -206,8 +206,8 @@ Public Class RemovableTabControl
 
     Private Sub CloseTab(sender As Object, e As RoutedEventArgs)
         ' TabRemoved is raised before removal, so handlers still find the tab in Items.
-        ' OriginalSource is the item that raised Remove.
-        RaiseEvent TabRemoved(e.OriginalSource, New RoutedEventArgs(RemovableTabControl.TabRemovedEvent))
+        ' OriginalSource is the item that raised Remove, and it is TabRemoved's OriginalSource too.
+        RaiseEvent TabRemoved(e.OriginalSource, New RoutedEventArgs(RemovableTabControl.TabRemovedEvent, e.OriginalSource))
         Me.Items.Remove(e.OriginalSource)
     End Sub
 

@@ -114,6 +114,10 @@ Public Class SuggTextConverter
                                 inlines.Add(New Run() With {.Text = setText.Substring(startIndex)})
                                 End If
                             End If
+                        Else
+                            ' No search word: the text is shown plain.
+                            inlines.Clear()
+                            inlines.Add(New Run(setText))
                         End If
                 End If
             End If
