@@ -85,11 +85,13 @@ Public Class OSMSearchTests
                 Dim xml = "<searchresults>" &
                     "<place place_rank='16' osm_id='240109189' boundingbox='52.3,52.6,13.0,13.7' lat='52.5170365' lon='13.3888599' display_name='Berlin, Deutschland' class='place' type='city'><city>Berlin</city><country_code>de</country_code></place>" &
                     "<place place_rank='8' osm_id='62422' boundingbox='52.1,52.9,12.9,13.9' lat='52.5' lon='13.4' display_name='Berlin (Land)' class='boundary' type='administrative'><state>Berlin</state><country_code>de</country_code></place>" &
+                    "<place place_rank='20' osm_id='5' lat='54.5' lon='13.5' display_name='Ostsee' class='natural' type='sea'></place>" &
                     "</searchresults>"
                 Assert.True(Search(xml, s))
                 Dim items = s.ResultSet.ToList()
-                Assert.Equal({62422L, 240109189L}, items.Select(Function(i) i.OSMID))
-                Assert.Equal({1, 2}, items.Select(Function(i) i.Index))
+                Assert.Equal({62422L, 240109189L, 5L}, items.Select(Function(i) i.OSMID))
+                Assert.Equal({1, 2, 3}, items.Select(Function(i) i.Index))
+                Assert.Null(items(2).CountryCode)
                 Dim city = items(1)
                 Assert.Equal(52.5170365, city.Latitude)
                 Assert.Equal(13.3888599, city.Longitude)

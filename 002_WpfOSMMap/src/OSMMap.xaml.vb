@@ -375,7 +375,7 @@ New FrameworkPropertyMetadata("Höhenschattierung"))
 
         Dim LayerText As New Text.StringBuilder
         For i As Integer = 1 To Layers.Count
-            LayerText.AppendFormat("var nameLayer{0} = {1}{2}{1};{3}", i.ToString, ControlChars.Quote, Layers(i - 1).Description, ControlChars.NewLine)
+            LayerText.AppendFormat("var nameLayer{0} = {1}{2}{1};{3}", i.ToString, ControlChars.Quote, (Layers(i - 1).Description & "").Replace("\", "\\").Replace(ControlChars.Quote, "\" & ControlChars.Quote), ControlChars.NewLine)
             LayerText.AppendFormat("layer{0} = new OpenLayers.Layer.Markers(nameLayer{0}, {1} visibility: {2} {3});{4}", i.ToString, "{", Layers(i - 1).Visibility.ToString.ToLower, "}", ControlChars.NewLine)
             LayerText.AppendFormat("map.addLayer(layer{0});{1}", i.ToString, ControlChars.NewLine)
         Next
@@ -421,6 +421,8 @@ New FrameworkPropertyMetadata("Höhenschattierung"))
                         End If
 
                         sPopup = sPopup.Replace(ControlChars.NewLine, "")
+                        ' The popup goes into a single-quoted script string.
+                        sPopup = sPopup.Replace("\", "\\").Replace("'", "\'")
 
                         MarkerText.AppendFormat("var boxTextHtml{0} = '{1}';{2}", count, sPopup, ControlChars.NewLine)
 

@@ -71,7 +71,7 @@ Public Class OSMSearch
                                                                                                                                            .BoundingBox = AddBoundingBox(x.@boundingbox), .Latitude = GetDoubleValue(x.@lat), .Longitude = GetDoubleValue(x.@lon),
                                                                                                                                            .DisplayName = x.@display_name, .Icon = x.@icon, .Type = x.@type, .ClassType = x.@<class>,
                                                                                                                                            .City = x.<city>.Value, .Road = x.<road>.Value, .HouseNumber = x.<house_number>.Value,
-                                                                                                                                           .Attraction = x.<attraction>.Value, .PostCode = x.<postcode>.Value, .State = x.<state>.Value, .Village = x.<village>.Value, .CountryCode = x.<country_code>.Value.ToUpper, .Monument = x.<monument>.Value}).ToList
+                                                                                                                                           .Attraction = x.<attraction>.Value, .PostCode = x.<postcode>.Value, .State = x.<state>.Value, .Village = x.<village>.Value, .CountryCode = x.<country_code>.Value?.ToUpper, .Monument = x.<monument>.Value}).ToList
 
         ' Index is the 1-based position after sorting, so three hits get 1, 2 and 3.
         Dim i As Integer = 1
