@@ -6,9 +6,6 @@ Imports MaasOne.Base
 
 Namespace YahooManaged.Weather
 
-    Public Class Atmosphere
-    End Class
-
     Public Class Astronomy
         Public Property Sunrise As Date
         Public Property Sunset As Date
@@ -31,7 +28,6 @@ Namespace YahooManaged.Weather
 
     Public Class WeatherFeed
         Public Property Title As String
-        Public Property Atmosphere As Atmosphere
         Public Property Astronomy As Astronomy
         Public Property Items As New List(Of WeatherFeedItem)
     End Class
@@ -65,7 +61,6 @@ Namespace YahooManaged.Weather.API
             Dim celsius = SampleData.Num(row("TemperatureC"))
             Dim feed As New WeatherFeed With {
                 .Title = "Weather for " & If(place IsNot Nothing, place.Name, row("WOEID")),
-                .Atmosphere = New Atmosphere,
                 .Astronomy = New Astronomy With {.Sunrise = SampleData.Day(row("Sunrise")), .Sunset = SampleData.Day(row("Sunset"))}}
             feed.Items.Add(New WeatherFeedItem With {.ActualCondition = New WeatherCondition With {
                 .Description = row("Condition"), .Temperature = If(inCelsius, celsius, celsius * 9 / 5 + 32), .TemperatureUnit = If(inCelsius, "C", "F"),

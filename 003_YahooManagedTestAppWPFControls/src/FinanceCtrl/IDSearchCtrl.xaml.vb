@@ -197,18 +197,19 @@ Namespace FinanceCtrl
                     Next
                 Next
 
-                ' Each column takes its type from the value in the first result row.
+                ' Each column takes its type from its first value in the results, and is a text
+                ' column when no row has a value.
                 For Each ip In includedQuoteProperties
                     newResultTable.Columns.Add(ip.ToString,
                                                IIf(resp.Result.Length > 0,
-                                                   resp.Result(0).Values(ip).GetType,
+                                                   If(resp.Result.Select(Function(r) r.Values(ip)).FirstOrDefault(Function(v) v IsNot Nothing)?.GetType, GetType(String)),
                                                    GetType(String))
                                                )
                 Next
                 For Each ip In includedStockScreenerProperties
                     newResultTable.Columns.Add(ip.ToString,
                                                IIf(resp.Result.Length > 0,
-                                                   resp.Result(0).AdditionalValues(ip).GetType,
+                                                   If(resp.Result.Select(Function(r) r.AdditionalValues(ip)).FirstOrDefault(Function(v) v.HasValue)?.GetType, GetType(String)),
                                                    GetType(String))
                                                )
                 Next

@@ -369,11 +369,14 @@ Partial Public Class IndicatorCtrl
 
             'Show points in readonly window
             Dim dic As New Dictionary(Of IChartSeries, IDataPoint)
-            For i As Integer = 0 To Me.Chart1.Series.Count - 1
-                ' Each series is paired with the trackball point at the same index, so
-                ' CurrentPoints is expected to follow the order of Chart1.Series.
-                dic.Add(Me.Chart1.Series(i), Me.track1.CurrentPoints(i))
-            Next
+            ' Each series is paired with the trackball point at the same index, so CurrentPoints
+            ' is expected to follow the order of Chart1.Series. As for the relative charts, the
+            ' main chart is listed only when its trackball has a point for every series.
+            If Me.track1.CurrentPoints.Count >= Me.Chart1.Series.Count Then
+                For i As Integer = 0 To Me.Chart1.Series.Count - 1
+                    dic.Add(Me.Chart1.Series(i), Me.track1.CurrentPoints(i))
+                Next
+            End If
 
             For Each ch In Me.mRelativeCharts
                 Dim t = DirectCast(DirectCast(ch.Behaviour, BehaviourManager).Behaviours(0), TrackballBehaviour)

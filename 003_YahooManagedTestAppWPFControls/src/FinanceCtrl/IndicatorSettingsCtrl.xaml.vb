@@ -137,7 +137,7 @@ Namespace FinanceCtrl
             ' criterion is added, so one drop adds at most one entry.
             For Each FormatString In e.Data.GetFormats
                 obj = e.Data.GetData(FormatString)
-                If HasBaseType(obj.GetType, GetType(StockCriteriaDefinition)) Then
+                If obj IsNot Nothing AndAlso HasBaseType(obj.GetType, GetType(StockCriteriaDefinition)) Then
                     Me.mSelectedCriterias.Add(CType(obj, StockCriteriaDefinition))
                     Exit For
                 End If

@@ -56,11 +56,12 @@ Namespace GeoWeatherCtrl
 
     ''' <summary>
     ''' A single FirstTreeItem child means the children are not loaded yet. Later expansions add a
-    ''' marker instead.
+    ''' marker instead. Expanded bubbles up to the ancestors' handlers, which leave it to the item
+    ''' that expanded.
     ''' </summary>
-    Private Sub TVI_Expanded(sender As Object, e As System.EventArgs)
+    Private Sub TVI_Expanded(sender As Object, e As System.Windows.RoutedEventArgs)
       Dim tvi As TreeViewItem = DirectCast(sender, TreeViewItem)
-      If tvi.DataContext IsNot Nothing AndAlso TypeOf tvi.DataContext Is Geo.IPlace Then
+      If e.OriginalSource Is tvi AndAlso tvi.DataContext IsNot Nothing AndAlso TypeOf tvi.DataContext Is Geo.IPlace Then
         'child download?
         If tvi.Items.Count = 1 AndAlso TypeOf tvi.Items(0) Is FinanceCtrl.FirstTreeItem Then
           ' The placeholder is removed first, so the next expansion takes the marker branch
@@ -90,6 +91,14 @@ Namespace GeoWeatherCtrl
       Dim tvi As TreeViewItem = Nothing
       If e.UserArgs IsNot Nothing AndAlso TypeOf e.UserArgs Is TreeViewItem Then
         tvi = DirectCast(e.UserArgs, TreeViewItem)
+      End If
+
+      ' A later expansion cancelled this item's download: the placeholder comes back and the item
+      ' closes, so expanding it again downloads its children.
+      If e.Response.Connection.State = Base.ConnectionState.Canceled AndAlso tvi IsNot Nothing Then
+        tvi.Items.Add(New FinanceCtrl.FirstTreeItem)
+        tvi.IsExpanded = False
+        Exit Sub
       End If
 
       ' The results are copied into a list so they can be sorted before the items are built.

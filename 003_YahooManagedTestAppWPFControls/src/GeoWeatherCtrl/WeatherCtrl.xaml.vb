@@ -27,7 +27,7 @@ Namespace GeoWeatherCtrl
         lVisibility = Visibility.Visible
       End If
 
-        If lWeatherFeed.Atmosphere IsNot Nothing And lWeatherFeed.Items.Count > 0 Then
+        If lWeatherFeed.Astronomy IsNot Nothing And lWeatherFeed.Items.Count > 0 Then
           Dim lItem As Weather.WeatherFeedItem = lWeatherFeed.Items(0)
           If lItem.ActualCondition.ImageDayUri IsNot Nothing AndAlso (lItem.ActualCondition.ForecastDate > lWeatherFeed.Astronomy.Sunrise And lItem.ActualCondition.ForecastDate < lWeatherFeed.Astronomy.Sunset) Then
             imgWeather.Source = New System.Windows.Media.Imaging.BitmapImage(lItem.ActualCondition.ImageDayUri)
