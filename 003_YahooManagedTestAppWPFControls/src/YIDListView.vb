@@ -13,7 +13,7 @@ Public Class YIDListView
     Inherits BaseControls.ListGridView
     Implements BaseControls.ITextSearchable
 
-    Public Shared ReadOnly SearchTextProperty As DependencyProperty = DependencyProperty.Register("SearchText", GetType(String), GetType(YIDListView), New PropertyMetadata(Nothing, Sub(d As DependencyObject, e As DependencyPropertyChangedEventArgs) CType(d, YIDListView).Items.Refresh()))
+    Public Shared ReadOnly SearchTextProperty As DependencyProperty = DependencyProperty.Register("SearchText", GetType(String), GetType(YIDListView))
 
     Private Shared ReadOnly mBoldConverter As New BaseControls.SuggTextConverter
 
@@ -25,7 +25,6 @@ Public Class YIDListView
         End Get
     End Property
 
-    ''' <summary>A change rebuilds the shown rows, so that they turn plain when the text is cleared.</summary>
     Public Property SearchText As String Implements BaseControls.ITextSearchable.SearchText
         Get
             Return GetValue(SearchTextProperty)
