@@ -277,7 +277,7 @@ Public Class BindedGridView
     ''' <remarks></remarks>
     Private Sub AddOrInsertColumn(ByVal gvc As BindedGridViewColumn)
         ' Does nothing if the column is already shown or is inactive.
-        If Columns.Contains(DirectCast(gvc, GridViewColumn)) = False And gvc.IsActive = True Then
+        If Columns.Contains(gvc) = False And gvc.IsActive = True Then
             If Columns.Count > 0 Then
                 ' Controllo se esiste già nella gridview un colonna
                 ' CHECK IF IT EXISTS IN THE GRIDVIEW A COLUMN

@@ -116,7 +116,6 @@ Public Class DragDropListView
         ' An override can set Cancel to suppress the drag. DragDrop.DoDragDrop does not return
         ' until the drag ends.
         If e.Cancel = False Then
-            Dim data As New DataObject(e.Data.GetType, e.Data)
             DragDrop.DoDragDrop(e.DragSource, e.Data, e.Effects)
         End If
     End Sub
@@ -357,18 +356,18 @@ Public Class DragDropListView
                         'Move the dragged item to the place of the first non translated item
                         'Non translated items are those which are hidden under the dragged item, so their index is unchanged.
                         For t As Integer = 0 To Items.Count - 1
-                            Dim tr As ListViewItem = CType(FindByDataContext(Items(t), Me), ListViewItem)
+                            Dim lvi As ListViewItem = CType(FindByDataContext(Items(t), Me), ListViewItem)
                             ' Moving up, the first shifted row before the original marks the new
                             ' slot. Moving down, the first unshifted row after the original sits
                             ' just below the slot, and removing the item first lowers indexes by
                             ' one, hence t - 1. Original 1 with rows 2 and 3 shifted up and row 4
                             ' not gives index 3. A row that is not realized was never shifted.
-                            Dim trTransform As Transform = If(tr IsNot Nothing, tr.RenderTransform, Nothing)
-                            If t < mOriginalIndex And Not EmptyTransform(trTransform) Then
+                            Dim rowTransform As Transform = If(lvi IsNot Nothing, lvi.RenderTransform, Nothing)
+                            If t < mOriginalIndex And Not EmptyTransform(rowTransform) Then
                                 MoveItem(mMySource, draggedItem, t)
                                 done = True
                                 Exit For
-                            ElseIf t > mOriginalIndex And EmptyTransform(trTransform) Then
+                            ElseIf t > mOriginalIndex And EmptyTransform(rowTransform) Then
                                 MoveItem(mMySource, draggedItem, t - 1)
                                 done = True
                                 Exit For
@@ -450,8 +449,8 @@ Public Class DragDropListView
     Private Function GetItemHeight(ByVal draggedItem As Object) As Double
         Dim h As Double = 0
         If Items.Contains(draggedItem) Then
-            Dim hi As ListViewItem = CType(FindByDataContext(draggedItem, Me), ListViewItem)
-            h = hi.ActualHeight
+            Dim lvi As ListViewItem = CType(FindByDataContext(draggedItem, Me), ListViewItem)
+            h = lvi.ActualHeight
         ElseIf Items.Count > 0 Then
             ' Only realized rows are measured; rows scrolled out of a virtualized list have none.
             h = Double.MaxValue
@@ -532,13 +531,13 @@ Public Class DragDropListView
         Dim s As New Stack(Of FrameworkElement)
         s.Push(root)
         While s.Count > 0
-            Dim lle As FrameworkElement = s.Pop
-            If lle.DataContext Is context Then
-                Return lle
+            Dim element As FrameworkElement = s.Pop
+            If element.DataContext Is context Then
+                Return element
             Else
-                Dim count As Integer = VisualTreeHelper.GetChildrenCount(lle)
+                Dim count As Integer = VisualTreeHelper.GetChildrenCount(element)
                 For t As Integer = 0 To count - 1
-                    Dim child As DependencyObject = VisualTreeHelper.GetChild(lle, t)
+                    Dim child As DependencyObject = VisualTreeHelper.GetChild(element, t)
                     If TypeOf child Is FrameworkElement Then
                         s.Push(CType(child, FrameworkElement))
                     End If

@@ -53,9 +53,9 @@ Public Class DragableTabControl
                 ' Handlers left by a press released outside the control are dropped first, so
                 ' each is attached once.
                 RemoveHandler MyBase.MouseMove, AddressOf MyBase_MouseMove
-                RemoveHandler MyBase.MouseLeftButtonUp, AddressOf MyBase_PreviewMouseLeftButtonUp
+                RemoveHandler MyBase.MouseLeftButtonUp, AddressOf MyBase_MouseLeftButtonUp
                 AddHandler MyBase.MouseMove, AddressOf MyBase_MouseMove
-                AddHandler MyBase.MouseLeftButtonUp, AddressOf MyBase_PreviewMouseLeftButtonUp
+                AddHandler MyBase.MouseLeftButtonUp, AddressOf MyBase_MouseLeftButtonUp
 
                 ' Start point in this control's coordinates. It is used both for the drag
                 ' threshold and for the dragged tab's offset.
@@ -220,9 +220,9 @@ Public Class DragableTabControl
     ''' <summary>
     ''' Detaching first means a press that never became a drag also leaves no handlers behind.
     ''' </summary>
-    Private Sub MyBase_PreviewMouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
+    Private Sub MyBase_MouseLeftButtonUp(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
         RemoveHandler MyBase.MouseMove, AddressOf MyBase_MouseMove
-        RemoveHandler MyBase.MouseLeftButtonUp, AddressOf MyBase_PreviewMouseLeftButtonUp
+        RemoveHandler MyBase.MouseLeftButtonUp, AddressOf MyBase_MouseLeftButtonUp
 
         ReleaseMouseCapture()
 

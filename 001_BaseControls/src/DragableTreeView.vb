@@ -64,7 +64,6 @@ Public Class DragableTreeView
     ''' </summary>
     Protected Overridable Sub OnDoingDragDrop(e As DragDropStartEventArgs)
         If AllowAutoDrag And Not e.Cancel Then
-            Dim dataObj As New DataObject(e.Data.GetType, e.Data)
             DragDrop.DoDragDrop(e.DragSource, e.Data, e.Effects)
         End If
     End Sub

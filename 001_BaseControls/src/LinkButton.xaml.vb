@@ -93,7 +93,7 @@ Public Class LinkButton
     ''' XAML and bindings set Hyperlink without calling the property wrapper, so the shared list is
     ''' checked again once the button has loaded.
     ''' </summary>
-    Private Sub Button1_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub LinkButton_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
         If GlobalLinkManagement AndAlso Hyperlink IsNot Nothing AndAlso LinkButtonMng.LstAlreadyClicked.Contains(Hyperlink.AbsoluteUri) Then AlreadyClicked = True
     End Sub

@@ -211,26 +211,25 @@ Public Class ListGridView
             Dim clickedColHead = FindAnchestor(Of GridViewColumnHeader)(hit.VisualHit)
             If clickedColHead IsNot Nothing Then
                 If TypeOf clickedColHead.Column Is BindedGridViewColumn Then
-                    Dim cgcci As BindedGridViewColumn = clickedColHead.Column
+                    Dim column As BindedGridViewColumn = clickedColHead.Column
                     ' The header is cached on the column the first time it is used.
-                    If cgcci.ColHeader Is Nothing Then
-                        cgcci.ColHeader = clickedColHead
+                    If column.ColHeader Is Nothing Then
+                        column.ColHeader = clickedColHead
                     End If
-                    Dim colPropName As String = cgcci.PropertyName
                     Dim sortAsc As New MenuItem()
-                    sortAsc.Header = "Sort " & cgcci.Header.ToString() & " ascending"
-                    sortAsc.Tag = cgcci
+                    sortAsc.Header = "Sort " & column.Header.ToString() & " ascending"
+                    sortAsc.Tag = column
                     sortAsc.IsCheckable = True
                     ' SortDirection is nullable, so it is checked for Nothing before
                     ' comparing.
-                    sortAsc.IsChecked = (cgcci.SortDirection IsNot Nothing AndAlso cgcci.SortDirection = ListSortDirection.Ascending)
+                    sortAsc.IsChecked = (column.SortDirection IsNot Nothing AndAlso column.SortDirection = ListSortDirection.Ascending)
                     AddHandler sortAsc.Click, AddressOf mColumnsCtxSortAsc_Click
                     cm.Items.Add(sortAsc)
                     Dim sortDesc As New MenuItem()
-                    sortDesc.Header = "Sort " & cgcci.Header.ToString() & " descending"
-                    sortDesc.Tag = cgcci
+                    sortDesc.Header = "Sort " & column.Header.ToString() & " descending"
+                    sortDesc.Tag = column
                     sortDesc.IsCheckable = True
-                    sortDesc.IsChecked = (cgcci.SortDirection IsNot Nothing AndAlso cgcci.SortDirection = ListSortDirection.Descending)
+                    sortDesc.IsChecked = (column.SortDirection IsNot Nothing AndAlso column.SortDirection = ListSortDirection.Descending)
                     AddHandler sortDesc.Click, AddressOf mColumnsCtxSortDesc_Click
                     cm.Items.Add(sortDesc)
 
@@ -239,28 +238,28 @@ Public Class ListGridView
             End If
         End If
 
-        For Each gcci As BindedGridViewColumn In mGridView.AvailableBindedColumns
-            Dim mitm As New MenuItem()
-            mitm.Header = gcci.Header
-            mitm.Tag = gcci
-            mitm.IsCheckable = True
+        For Each column As BindedGridViewColumn In mGridView.AvailableBindedColumns
+            Dim menuItem As New MenuItem()
+            menuItem.Header = column.Header
+            menuItem.Tag = column
+            menuItem.IsCheckable = True
             ' Checked means the column is currently shown. Clicking toggles IsActive.
-            mitm.IsChecked = gcci.IsActive
-            AddHandler mitm.Click, AddressOf mColumnsCtxItem_Click
-            cm.Items.Add(mitm)
+            menuItem.IsChecked = column.IsActive
+            AddHandler menuItem.Click, AddressOf mColumnsCtxItem_Click
+            cm.Items.Add(menuItem)
         Next
 
         cm.Items.Add(New Separator)
         Dim groupItem As New MenuItem
         groupItem.Header = "Group for ..."
 
-        For Each gcci As BindedGridViewColumn In mGridView.AvailableBindedColumns
+        For Each column As BindedGridViewColumn In mGridView.AvailableBindedColumns
             Dim groupDesc As New MenuItem
-            groupDesc.Header = gcci.Header
-            groupDesc.Tag = gcci
+            groupDesc.Header = column.Header
+            groupDesc.Tag = column
             groupDesc.IsCheckable = True
             ' Checked when the view is already grouped by this property.
-            If GroupDescriptions.Where(Function(gd) (TypeOf gd Is PropertyGroupDescription AndAlso DirectCast(gd, PropertyGroupDescription).PropertyName = gcci.PropertyName)).Count > 0 Then
+            If GroupDescriptions.Where(Function(gd) (TypeOf gd Is PropertyGroupDescription AndAlso DirectCast(gd, PropertyGroupDescription).PropertyName = column.PropertyName)).Count > 0 Then
                 groupDesc.IsChecked = True
             End If
             AddHandler groupDesc.Click, AddressOf mColumnsCtxGroupItem_Click
@@ -291,48 +290,48 @@ Public Class ListGridView
     End Sub
 
     Private Sub mColumnsCtxItem_Click(sender As Object, e As RoutedEventArgs)
-        Dim mitm As MenuItem = sender
-        Dim cgc As BindedGridViewColumn = mitm.Tag
-        cgc.IsActive = Not cgc.IsActive
+        Dim menuItem As MenuItem = sender
+        Dim column As BindedGridViewColumn = menuItem.Tag
+        column.IsActive = Not column.IsActive
     End Sub
 
     Private Sub mColumnsCtxSortAsc_Click(sender As Object, e As RoutedEventArgs)
-        Dim mitm As MenuItem = sender
-        Dim cgcci As BindedGridViewColumn = mitm.Tag
+        Dim menuItem As MenuItem = sender
+        Dim column As BindedGridViewColumn = menuItem.Tag
         ' Choosing the direction that is already checked removes the sort for this column.
-        If cgcci.SortDirection IsNot Nothing AndAlso cgcci.SortDirection = ListSortDirection.Ascending Then
-            cgcci.SortDirection = Nothing
+        If column.SortDirection IsNot Nothing AndAlso column.SortDirection = ListSortDirection.Ascending Then
+            column.SortDirection = Nothing
         Else
-            cgcci.SortDirection = ListSortDirection.Ascending
+            column.SortDirection = ListSortDirection.Ascending
         End If
-        SetSorting(cgcci)
+        SetSorting(column)
     End Sub
 
     Private Sub mColumnsCtxSortDesc_Click(sender As Object, e As RoutedEventArgs)
-        Dim mitm As MenuItem = sender
-        Dim cgcci As BindedGridViewColumn = mitm.Tag
-        If cgcci.SortDirection IsNot Nothing AndAlso cgcci.SortDirection = ListSortDirection.Descending Then
-            cgcci.SortDirection = Nothing
+        Dim menuItem As MenuItem = sender
+        Dim column As BindedGridViewColumn = menuItem.Tag
+        If column.SortDirection IsNot Nothing AndAlso column.SortDirection = ListSortDirection.Descending Then
+            column.SortDirection = Nothing
         Else
-            cgcci.SortDirection = ListSortDirection.Descending
+            column.SortDirection = ListSortDirection.Descending
         End If
-        SetSorting(cgcci)
+        SetSorting(column)
     End Sub
 
     Private Sub mColumnsCtxGroupItem_Click(sender As Object, e As RoutedEventArgs)
-        Dim mitm As MenuItem = sender
-        Dim cgcci As BindedGridViewColumn = mitm.Tag
+        Dim menuItem As MenuItem = sender
+        Dim column As BindedGridViewColumn = menuItem.Tag
         ' Grouping has a single level. Every click clears all groups. Clicking the grouped
         ' column ungroups, and any other column replaces the grouping.
-        Dim contains As Boolean = GroupDescriptions.Where(Function(gd) (TypeOf gd Is PropertyGroupDescription AndAlso DirectCast(gd, PropertyGroupDescription).PropertyName = cgcci.PropertyName)).Count > 0
+        Dim contains As Boolean = GroupDescriptions.Where(Function(gd) (TypeOf gd Is PropertyGroupDescription AndAlso DirectCast(gd, PropertyGroupDescription).PropertyName = column.PropertyName)).Count > 0
         GroupDescriptions.Clear()
         If Not contains Then
             ' A converter registered in GroupingConverters under the column's PropertyName
             ' decides the group keys.
-            If mGroupingConverters.ContainsKey(cgcci.PropertyName) Then
-                GroupDescriptions.Add(New PropertyGroupDescription(cgcci.PropertyName, mGroupingConverters(cgcci.PropertyName)))
+            If mGroupingConverters.ContainsKey(column.PropertyName) Then
+                GroupDescriptions.Add(New PropertyGroupDescription(column.PropertyName, mGroupingConverters(column.PropertyName)))
             Else
-                GroupDescriptions.Add(New PropertyGroupDescription(cgcci.PropertyName))
+                GroupDescriptions.Add(New PropertyGroupDescription(column.PropertyName))
             End If
         End If
     End Sub
@@ -380,7 +379,6 @@ Public Class ListGridView
                                     maxrowwidth += 15
                                 End If
                                 AvailableBindedColumns.Add(dc.ColumnName, dc.ColumnName, maxrowwidth)
-                                dc = Nothing
                             Next
                         End If
                     End If
@@ -488,7 +486,6 @@ Public Class ListGridView
                     itms.Add(gci.GetSortDesc)
                 End If
             Else
-                Dim propname As String = gci.PropertyName
                 Dim contains As Boolean = False
                 If itms.Count > 0 Then
                     For i As Integer = 0 To itms.Count - 1
@@ -542,7 +539,7 @@ Public Class ListGridView
                     itemType = Items(0).[GetType]()
                     '' if all elements are null, then we can assume any type (e.g., "object") so it wouldn't matter for sorting
                 Else
-                    itemType = New Object().[GetType]()
+                    itemType = GetType(Object)
                 End If
             End If
 
@@ -559,7 +556,6 @@ Public Class ListGridView
                     mSorting.SortDescriptions.Add(New PropertySortDescription(gci.GetSortDesc.PropertyName, itemType, gci.GetSortDesc.Direction))
                 End If
             Else
-                Dim propname As String = gci.PropertyName
                 Dim contains As Boolean = False
                 If mSorting.SortDescriptions.Count > 0 Then
                     For i As Integer = 0 To mSorting.SortDescriptions.Count - 1
@@ -602,21 +598,21 @@ Public Class ListGridView
                 Dim gridViewColumnHeader As GridViewColumnHeader = DirectCast(e.OriginalSource, GridViewColumnHeader)
                 If gridViewColumnHeader.Column IsNot Nothing Then
                     If TypeOf gridViewColumnHeader.Column Is BindedGridViewColumn Then
-                        Dim itmgrd As BindedGridViewColumn = gridViewColumnHeader.Column
-                        If itmgrd.ColHeader Is Nothing Then
-                            itmgrd.ColHeader = gridViewColumnHeader
+                        Dim column As BindedGridViewColumn = gridViewColumnHeader.Column
+                        If column.ColHeader Is Nothing Then
+                            column.ColHeader = gridViewColumnHeader
                         End If
                         ' Each header click cycles Ascending, Descending, then unsorted.
-                        If itmgrd.SortDirection Is Nothing Then
-                            itmgrd.SortDirection = ListSortDirection.Ascending
+                        If column.SortDirection Is Nothing Then
+                            column.SortDirection = ListSortDirection.Ascending
                         Else
-                            If itmgrd.SortDirection = ListSortDirection.Ascending Then
-                                itmgrd.SortDirection = ListSortDirection.Descending
-                            ElseIf itmgrd.SortDirection = ListSortDirection.Descending Then
-                                itmgrd.SortDirection = Nothing
+                            If column.SortDirection = ListSortDirection.Ascending Then
+                                column.SortDirection = ListSortDirection.Descending
+                            ElseIf column.SortDirection = ListSortDirection.Descending Then
+                                column.SortDirection = Nothing
                             End If
                         End If
-                        SetSorting(itmgrd)
+                        SetSorting(column)
                     End If
                 End If
             End If
@@ -639,19 +635,19 @@ Public Class ListGridView
     End Function
 
     Private Function GetTextListWidth(ByVal lst As IEnumerable(Of String)) As Double
-        Dim tr As Double = 0
-        Dim tmpr As Double = 0
+        Dim maxWidth As Double = 0
+        Dim textWidth As Double = 0
         For Each itm As String In lst
-            tmpr = GetTextWidth(itm)
-            If (tmpr > tr) Then
-                tr = tmpr
+            textWidth = GetTextWidth(itm)
+            If (textWidth > maxWidth) Then
+                maxWidth = textWidth
             End If
         Next
         ' Padding is added only when something was measured, so an empty list stays 0.
-        If tr <> 0 Then
-            tr += 15
+        If maxWidth <> 0 Then
+            maxWidth += 15
         End If
-        Return tr
+        Return maxWidth
     End Function
 
     Private Function GetGenericItemType(ByVal ienumOf As Object) As Type

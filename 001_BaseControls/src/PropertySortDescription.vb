@@ -104,7 +104,7 @@ Public Class PropertySortDescription
             If Not mSubItem Is Nothing Then
                 ret &= "." & mSubItem.FullName
             End If
-            Return ret.ToString
+            Return ret
         End Get
     End Property
 

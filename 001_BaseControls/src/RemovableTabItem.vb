@@ -56,11 +56,11 @@ Public Class RemovableTabItem
                 ' other button does not count.
                 Dim hitResult As FrameworkElement = TryCast(Me.InputHitTest(Mouse.GetPosition(Me)), FrameworkElement)
 
-                While hitResult IsNot Nothing AndAlso (Not TypeOf hitResult Is Button OrElse Not CType(hitResult, Button).Name = RemoveButtonName)
+                While hitResult IsNot Nothing AndAlso (Not TypeOf hitResult Is Button OrElse Not hitResult.Name = RemoveButtonName)
                     hitResult = TryCast(VisualTreeHelper.GetParent(hitResult), FrameworkElement)
                 End While
 
-                If hitResult IsNot Nothing AndAlso TypeOf hitResult Is Button AndAlso CType(hitResult, Control).Name = RemoveButtonName Then
+                If hitResult IsNot Nothing AndAlso TypeOf hitResult Is Button AndAlso hitResult.Name = RemoveButtonName Then
                     Return (True)
                 Else
                     Return (False)

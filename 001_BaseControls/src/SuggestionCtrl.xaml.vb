@@ -99,15 +99,13 @@ Partial Public Class SuggestionControl
         Visibility = Windows.Visibility.Visible
     End Sub
 
-    Private Sub SuggCtrl1_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+    Private Sub SuggestionControl_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
 
     End Sub
 
     Private Sub lstResults_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles lstResults.SelectionChanged
-        Dim tmp As Object = Nothing
-        If Not lstResults.SelectedItem Is Nothing Then tmp = lstResults.SelectedItem
         ' Item is Nothing when the selection was cleared.
-        RaiseEvent SelectionChanged(Me, New SuggestionSelectionChangedEventArgs(tmp, mIsClickSelection))
+        RaiseEvent SelectionChanged(Me, New SuggestionSelectionChangedEventArgs(lstResults.SelectedItem, mIsClickSelection))
     End Sub
 
     ''' <summary>
@@ -130,7 +128,7 @@ Partial Public Class SuggestionControl
         End If
     End Sub
 
-    Private Sub SuggCtrl1_MouseLeave(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseLeave
+    Private Sub SuggestionControl_MouseLeave(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseLeave
         ' Clearing the selection raises SelectionChanged with a Nothing item.
         lstResults.SelectedItem = Nothing
     End Sub
