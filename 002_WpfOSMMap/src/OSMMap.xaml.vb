@@ -27,12 +27,12 @@ Partial Public Class OSMMap
     Public Shared ReadOnly latitudeProperty As DependencyProperty = DependencyProperty.Register("Latitude",
            GetType(Decimal),
            GetType(OSMMap),
-           New FrameworkPropertyMetadata(CType(50.81686D, Decimal)))
+           New FrameworkPropertyMetadata(50.81686D))
 
     Public Shared ReadOnly longitudeProperty As DependencyProperty = DependencyProperty.Register("Longitude",
            GetType(Decimal),
            GetType(OSMMap),
-           New FrameworkPropertyMetadata(CType(6.06194D, Decimal)))
+           New FrameworkPropertyMetadata(6.06194D))
 
     Public Shared ReadOnly zoomProperty As DependencyProperty = DependencyProperty.Register("Zoom",
            GetType(Integer),
@@ -81,7 +81,7 @@ New FrameworkPropertyMetadata(False))
     Public Shared ReadOnly HillShadingOpacityProperty As DependencyProperty = DependencyProperty.Register("HillShadingOpacity",
 GetType(Decimal),
 GetType(OSMMap),
-New FrameworkPropertyMetadata(CType(0.9D, Decimal)))
+New FrameworkPropertyMetadata(0.9D))
 
     Public Shared ReadOnly HillShadingDescriptionProperty As DependencyProperty = DependencyProperty.Register("HillShadingDescription",
 GetType(String),

@@ -15,7 +15,7 @@ Public Class OSMSearch
 
   Private Const SearchPath As String = "http://nominatim.openstreetmap.org/search"
   Private disposedValue As Boolean
-  Private dWeb As New WebClient
+  Private mWebClient As New WebClient
 
   Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
   Public Property ResultSet As IEnumerable(Of OSMItem)
@@ -28,7 +28,7 @@ Public Class OSMSearch
 
   Public Sub Search(ByVal SearchPattern As String, ByVal BoundingBox As OSMRect)
 
-    With dWeb
+    With mWebClient
       .QueryString.Clear()
       .QueryString.Add("q", Uri.EscapeDataString(SearchPattern))
       .QueryString.Add("addressdetails", "1")
@@ -93,9 +93,9 @@ Public Class OSMSearch
   ''' OSMRect.
   ''' </summary>
   Private Function AddBoundingBox(ByVal value As String) As OSMRect
-    Dim tmp As New OSMRect
+    Dim rect As New OSMRect
     If value IsNot Nothing Then
-      With tmp
+      With rect
         ' The service writes the box as south, north, west, east.
         .Bottom = GetDoubleValue(value.Split(New Char() {","c})(0))
         .Top = GetDoubleValue(value.Split(New Char() {","c})(1))
@@ -103,7 +103,7 @@ Public Class OSMSearch
         .Right = GetDoubleValue(value.Split(New Char() {","c})(3))
       End With
     End If
-    Return tmp
+    Return rect
   End Function
 
   Private Function GetDoubleValue(ByVal value As String) As Double
@@ -119,7 +119,7 @@ Public Class OSMSearch
   Protected Overridable Sub Dispose(disposing As Boolean)
     If Not Me.disposedValue Then
       If disposing Then
-        Me.dWeb.Dispose()
+        Me.mWebClient.Dispose()
       End If
     End If
     Me.disposedValue = True
