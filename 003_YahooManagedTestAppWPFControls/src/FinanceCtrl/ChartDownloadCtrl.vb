@@ -104,12 +104,12 @@ Public Class ChartDownloadCtrl
     Private Sub mDownloader_Completed(ByVal sender As Base.Download, ByVal e As ChartDownloadCompletedEventArgs) Handles mDownloader.AsyncDownloadCompleted
         ' Set even when the download failed, so a failed download still counts as actual.
         mIsActual = True
-        If DirectCast(DirectCast(e.Response, MaasOne.Base.Response), MaasOne.Base.Response).Connection.State = Base.ConnectionState.Success Then
+        If e.Response.Connection.State = Base.ConnectionState.Success Then
             ' Overlapping downloads can finish out of order, so only a response that started later
             ' than the one last shown replaces the image. Responses with an equal start time are
             ' dropped too.
-            If DirectCast(e.Response, MaasOne.Base.Response).Connection.StartTime > mLastStartDate Then
-                mLastStartDate = DirectCast(e.Response, MaasOne.Base.Response).Connection.StartTime
+            If e.Response.Connection.StartTime > mLastStartDate Then
+                mLastStartDate = e.Response.Connection.StartTime
                 Dim tmpImage As BitmapImage = New BitmapImage
                 tmpImage.BeginInit()
                 tmpImage.StreamSource = e.Response.Result
@@ -117,9 +117,9 @@ Public Class ChartDownloadCtrl
                 imgResult.Source = tmpImage
             End If
         Else
-            Dim Msg = DirectCast(DirectCast(e.Response, MaasOne.Base.Response), MaasOne.Base.Response).Connection.State.ToString()
-            If DirectCast(DirectCast(e.Response, MaasOne.Base.Response), MaasOne.Base.Response).Connection.State = Base.ConnectionState.ErrorOccured AndAlso DirectCast(DirectCast(e.Response, MaasOne.Base.Response), MaasOne.Base.Response).Connection.Exception IsNot Nothing Then
-                Msg &= ControlChars.CrLf & DirectCast(DirectCast(e.Response, MaasOne.Base.Response), MaasOne.Base.Response).Connection.Exception.Message
+            Dim Msg = e.Response.Connection.State.ToString()
+            If e.Response.Connection.State = Base.ConnectionState.ErrorOccured AndAlso e.Response.Connection.Exception IsNot Nothing Then
+                Msg &= ControlChars.CrLf & e.Response.Connection.Exception.Message
             End If
             MessageBox.Show(Msg, "Error")
         End If
@@ -162,14 +162,14 @@ Public Class ChartDownloadCtrl
         Download()
     End Sub
 
-    Private Sub cmbServer_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles chkSimplifiedImage.Checked, chkSimplifiedImage.Unchecked, cmbImageSize.SelectionChanged, cmbType.SelectionChanged, cmbSpan.SelectionChanged, cmbScale.SelectionChanged
+    Private Sub ImageOptions_Changed(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles chkSimplifiedImage.Checked, chkSimplifiedImage.Unchecked, cmbImageSize.SelectionChanged, cmbType.SelectionChanged, cmbSpan.SelectionChanged, cmbScale.SelectionChanged
         Download()
     End Sub
 
     ''' <summary>
     ''' Every add or remove in mExtraItems raises ListChanged and starts a new download.
     ''' </summary>
-    Private Sub lstExtraItems_Changed(ByVal sender As Object, ByVal e As System.ComponentModel.ListChangedEventArgs) Handles mExtraItems.ListChanged
+    Private Sub mExtraItems_ListChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ListChangedEventArgs) Handles mExtraItems.ListChanged
         Download()
     End Sub
 
@@ -177,11 +177,11 @@ Public Class ChartDownloadCtrl
     ''' SourceUpdated fires only because the size bindings set NotifyOnSourceUpdated=True, after a
     ''' typed value has reached the options.
     ''' </summary>
-    Private Sub txtImageSize_LoostKeyboardFocus(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles txtImageHeight.SourceUpdated, txtImageWidth.SourceUpdated
+    Private Sub txtImageSize_SourceUpdated(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles txtImageHeight.SourceUpdated, txtImageWidth.SourceUpdated
         Download()
     End Sub
 
-    Private Sub TabControl1_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles tbcMain.SelectionChanged
+    Private Sub tbcMain_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles tbcMain.SelectionChanged
         ' expImgDlOpt is checked for Nothing because this handler can run before that element is
         ' assigned.
         If expImgDlOpt IsNot Nothing Then expImgDlOpt.Visibility = IIf(tbcMain.SelectedItem Is tbiYahooImage, Visibility.Visible, Visibility.Collapsed)

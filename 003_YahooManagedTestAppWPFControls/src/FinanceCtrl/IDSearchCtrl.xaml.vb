@@ -301,7 +301,7 @@ Namespace FinanceCtrl
         End Sub
 
 
-        Private Sub lstResults_MouseDoubleClick(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles lstSearchResults.MouseDoubleClick
+        Private Sub lstSearchResults_MouseDoubleClick(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles lstSearchResults.MouseDoubleClick
             If lstSearchResults.SelectedItem IsNot Nothing Then
                 ' SelectItem asks the receiver to also select the added item.
                 RaiseEvent AddItem(Me, New AddFinanceItemEventArgs(New FinanceItem(CType(lstSearchResults.SelectedItem, YID))) With {.SelectItem = True})

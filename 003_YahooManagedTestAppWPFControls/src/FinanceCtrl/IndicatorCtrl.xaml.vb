@@ -162,12 +162,12 @@ Partial Public Class IndicatorCtrl
             Me.mRelativeCharts.Clear()
 
             'setup trackballbehaviour
-            For Each obj In Me.mActualTracks
+            For Each track In Me.mActualTracks
                 ' track1's handler is attached once in the constructor and kept. Handlers on
                 ' trackballs of discarded relative charts are detached so that those charts stop
                 ' raising updates.
-                If obj IsNot Me.track1 Then
-                    RemoveHandler DirectCast(obj, Visiblox.Charts.TrackballBehaviour).PropertyChanged, AddressOf track_PropertyChanged
+                If track IsNot Me.track1 Then
+                    RemoveHandler track.PropertyChanged, AddressOf track_PropertyChanged
                 End If
             Next
             Me.mActualTracks.Clear()

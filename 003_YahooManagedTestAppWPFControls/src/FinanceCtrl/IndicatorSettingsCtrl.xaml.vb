@@ -191,7 +191,7 @@ Namespace FinanceCtrl
             If value IsNot Nothing Then
                 Dim ret As New List(Of KeyValuePair(Of Type, Object))
                 Dim t As Type = value.GetType
-                Dim tart As Type
+                Dim intf As Type
                 Select Case t
                     ' Exchange, sector and industry criteria get only their own panel and no
                     ' interface panels.
@@ -202,8 +202,8 @@ Namespace FinanceCtrl
                     Case GetType(IndustryCriteria)
                         ret.Add(New KeyValuePair(Of Type, Object)(GetType(IndustryCriteria), value))
                     Case Else
-                        For Each tart In t.GetInterfaces
-                            If InterfacesAndBaseTypes.Contains(tart) Then ret.Add(New KeyValuePair(Of Type, Object)(tart, value))
+                        For Each intf In t.GetInterfaces
+                            If InterfacesAndBaseTypes.Contains(intf) Then ret.Add(New KeyValuePair(Of Type, Object)(intf, value))
                         Next
                         ' StockDigitCriteriaDefinition is a class, so GetInterfaces never returns
                         ' it. It needs this separate base-type check.
@@ -227,7 +227,6 @@ Namespace FinanceCtrl
                 ' the list compare as equal.
                 If x.Key Is y.Key Then Return 0
 
-                Dim [cType] As Type = x.Value.GetType
                 Dim t As Type
 
                 For Each t In InterfacesAndBaseTypes

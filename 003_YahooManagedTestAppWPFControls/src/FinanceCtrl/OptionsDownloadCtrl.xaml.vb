@@ -71,10 +71,9 @@ Namespace FinanceCtrl
                     mDownloader.CancelAsyncAll()
                     Dim checkedExpDates As Integer = (From expCheck As CheckBox In mExpirationDateChecks Where expCheck.IsChecked.GetValueOrDefault()).Count()
                     If checkedExpDates > 0 Then
-                        Dim checkedExpDates2 = From expCheck As CheckBox In mExpirationDateChecks Where expCheck.IsChecked.GetValueOrDefault()
                         ' With several dates only the first ID is requested, for all checked
                         ' dates.
-                        If checkedExpDates2.Count > 1 Then
+                        If checkedExpDates > 1 Then
                             If mWatchList.Length > 1 Then
                                 MessageBox.Show("Multiple IDs AND multiple Dates are not supported. The downloader will request selected dates for first ID.", "Not Supported")
                             End If

@@ -9,7 +9,7 @@ Namespace FinanceCtrl
         ''' <summary>
         ''' Values other than an option sequence leave the current table in place.
         ''' </summary>
-        Private Sub UserControl1_DataContextChanged(ByVal sender As Object, ByVal e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        Private Sub OptionsTemplateCtrl_DataContextChanged(ByVal sender As Object, ByVal e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
             If e.NewValue IsNot Nothing Then
                 If TypeOf e.NewValue Is IEnumerable(Of QuoteOptionData) Then
                     Dim userData As IEnumerable(Of QuoteOptionData) = TryCast(e.NewValue, IEnumerable(Of QuoteOptionData))

@@ -150,10 +150,6 @@ Implements IWatchlistedControl
 
                     If valProps.Count > 0 Then
 
-                        For Each valProp In valProps
-
-                        Next
-
                         For Each item In e.Response.Result
                             Dim nr As DataRow = results.NewRow
                             For Each prp In valProps

@@ -46,13 +46,13 @@ Implements IWatchlistedControl
         InitializeComponent()
 
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
-        ComboBox1.ItemsSource = {Culture.DefaultCultures.Canada_English, Culture.DefaultCultures.UnitedKingdom, Culture.DefaultCultures.UnitedStates_English, Culture.DefaultCultures.France, Culture.DefaultCultures.Germany, Culture.DefaultCultures.UnitedStates_Spanish}
+        cmbCulture.ItemsSource = {Culture.DefaultCultures.Canada_English, Culture.DefaultCultures.UnitedKingdom, Culture.DefaultCultures.UnitedStates_English, Culture.DefaultCultures.France, Culture.DefaultCultures.Germany, Culture.DefaultCultures.UnitedStates_Spanish}
         ' Raises SelectionChanged and thus Download, which does nothing until a watchlist is set.
-        ComboBox1.SelectedItem = Culture.DefaultCultures.UnitedStates_English
+        cmbCulture.SelectedItem = Culture.DefaultCultures.UnitedStates_English
 
     End Sub
 
-    Private Sub ComboBox1_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles ComboBox1.SelectionChanged
+    Private Sub cmbCulture_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmbCulture.SelectionChanged
         Download()
     End Sub
 
@@ -71,7 +71,7 @@ Implements IWatchlistedControl
         If mWatchList IsNot Nothing AndAlso mWatchList.Length > 0 Then
             If rbtNews.IsChecked Then
                 ' Only news URLs use the selected culture. Blog URLs ignore it.
-                mDownloader.DownloadAsync((From item In mWatchList Select item.YID.RssNewsURL(CType(ComboBox1.SelectedItem, Culture))), Nothing)
+                mDownloader.DownloadAsync((From item In mWatchList Select item.YID.RssNewsURL(CType(cmbCulture.SelectedItem, Culture))), Nothing)
             Else
                 mDownloader.DownloadAsync((From item In mWatchList Select item.YID.RssFinancialBlogsURL()), Nothing)
             End If

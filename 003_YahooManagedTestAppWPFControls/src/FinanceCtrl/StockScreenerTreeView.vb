@@ -32,8 +32,7 @@ Namespace FinanceCtrl
                 If t.IsClass Then
                     Dim obj As Object = Activator.CreateInstance(t)
                     If Not obj Is Nothing AndAlso TypeOf obj Is MaasOne.YahooManaged.Finance.Screener.StockCriterias.StockCriteriaDefinition Then
-                        Dim _obj As MaasOne.YahooManaged.Finance.Screener.StockCriterias.StockCriteriaDefinition = obj
-                        e.Data = _obj
+                        e.Data = obj
                     Else
                         e.Cancel = True
                     End If

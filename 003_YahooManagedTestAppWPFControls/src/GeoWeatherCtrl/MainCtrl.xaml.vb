@@ -200,12 +200,12 @@ Namespace GeoWeatherCtrl
 
 #Region "Freeform"
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Button1.Click
+    Private Sub btnSearch_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnSearch.Click
       'start download
       DownloadFreeForm()
     End Sub
 
-    Private Sub TextBox1_PreviewKeyDown(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles TextBox1.PreviewKeyDown
+    Private Sub txtSearch_PreviewKeyDown(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles txtSearch.PreviewKeyDown
       'start download when pressing enter key
       If e.Key = System.Windows.Input.Key.Return Then
         DownloadFreeForm()
@@ -226,7 +226,7 @@ Namespace GeoWeatherCtrl
         'create a new query
         Dim lQ As New Geo.PlaceFinder.API.FreeFormQuery
         'free from text is set here
-        lQ.Location = Me.TextBox1.Text
+        lQ.Location = Me.txtSearch.Text
 
         'start download
         .DownloadAsync(lQ, Nothing)
@@ -245,7 +245,7 @@ Namespace GeoWeatherCtrl
       End If
       ' Selecting index 0 moves focus to the list. Focus returns here so the search text is
       ' selected for the next query.
-      Me.TextBox1.Focus()
+      Me.txtSearch.Focus()
     End Sub
 
 #End Region
@@ -331,9 +331,9 @@ Namespace GeoWeatherCtrl
       If lIPlaceCtrl IsNot Nothing Then lIPlaceCtrl.Focus()
     End Sub
 
-    Private Sub TextBox1_GotFocus(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles TextBox1.GotFocus
+    Private Sub txtSearch_GotFocus(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles txtSearch.GotFocus
       'select whole text
-      Me.TextBox1.SelectAll()
+      Me.txtSearch.SelectAll()
     End Sub
 
 #End Region
